@@ -224,6 +224,23 @@ Public Class DocManagerTests
         Assert.Equal(DocManagerResult.ExceptionCode.MicrosoftApplicationError, oRet.DocManagerExceptionCode)
     End Sub
 
+    <Fact>
+    Public Sub ConvertDocument_MergesTheBespokeTokens()
+        Dim sFolder As String = NewFolder()
+        MakeRtf(Path.Combine(sFolder, "Letter.rtf"), "Dear <<Cli{\b ent}Name>>,")
+        Dim oRet As DocManagerResult
+        DocManager.BespokeStartToken = "<<"
+        DocManager.BespokeEndToken = ">>"
+        Try
+            oRet = DocManager.ConvertDocument(sFolder & "\Letter.rtf", "")
+        Finally
+            DocManager.BespokeStartToken = Nothing
+            DocManager.BespokeEndToken = Nothing
+        End Try
+        Assert.Null(oRet.DocManagerException)
+        Assert.Contains("Dear <<ClientName>>,", Texts(oRet.Output, "word/document.xml"))
+    End Sub
+
     ''' <summary>A paragraph holding a DOCPROPERTY field that shows sShown.</summary>
     Private Shared Function Field(ByVal sName As String, ByVal sShown As String) As String
         Return "<w:p><w:r><w:fldChar w:fldCharType=""begin""/></w:r><w:r><w:instrText xml:space=""preserve""> DOCPROPERTY " & sName &

@@ -995,7 +995,7 @@ errcheck:
                 Dim sXMLPath As String
                 sXMLPath = IO.Path.Combine(sTempFolder, "word\document.xml")
                 If IO.File.Exists(sXMLPath) Then
-                    oEx = MergeXMLRuns(sXMLPath, sTempFolder, "", "", "docx")
+                    oEx = MergeXMLRuns(sXMLPath, sTempFolder, BespokeStartToken, BespokeEndToken, "docx")
                     oZip.UpdateFile(IO.Path.Combine(sTempFolder, "word\document.xml"), "word")
                 End If
             Catch ex As Exception
@@ -1017,7 +1017,7 @@ errcheck:
                     Dim sXMLPath As String
                     sXMLPath = IO.Path.Combine(sTempFolder, "word\" & sFileName)
                     If IO.File.Exists(sXMLPath) = False Then Exit While
-                    oEx = MergeXMLRuns(sXMLPath, sTempFolder, "", "", "docx")
+                    oEx = MergeXMLRuns(sXMLPath, sTempFolder, BespokeStartToken, BespokeEndToken, "docx")
                     oZip.UpdateFile(IO.Path.Combine(sTempFolder, "word\" & sFileName), "word")
                     i = i + 1
                 End While
@@ -1039,7 +1039,7 @@ errcheck:
                     Dim sXMLPath As String
                     sXMLPath = IO.Path.Combine(sTempFolder, "word\" & sFileName)
                     If IO.File.Exists(sXMLPath) = False Then Exit While
-                    oEx = MergeXMLRuns(sXMLPath, sTempFolder, "", "", "docx")
+                    oEx = MergeXMLRuns(sXMLPath, sTempFolder, BespokeStartToken, BespokeEndToken, "docx")
                     oZip.UpdateFile(IO.Path.Combine(sTempFolder, "word\" & sFileName), "word")
                     i = i + 1
                 End While
@@ -1056,7 +1056,7 @@ errcheck:
                 Dim sXMLPath As String
                 sXMLPath = IO.Path.Combine(sTempFolder, "word\footnotes.xml")
                 If IO.File.Exists(sXMLPath) Then
-                    oEx = MergeXMLRuns(sXMLPath, sTempFolder, "", "", "docx")
+                    oEx = MergeXMLRuns(sXMLPath, sTempFolder, BespokeStartToken, BespokeEndToken, "docx")
                     oZip.UpdateFile(IO.Path.Combine(sTempFolder, "word\footnotes.xml"), "word")
                 End If
             Catch ex As Exception
@@ -1072,7 +1072,7 @@ errcheck:
                 Dim sXMLPath As String
                 sXMLPath = IO.Path.Combine(sTempFolder, "word\endnotes.xml")
                 If IO.File.Exists(sXMLPath) Then
-                    oEx = MergeXMLRuns(sXMLPath, sTempFolder, "", "", "docx")
+                    oEx = MergeXMLRuns(sXMLPath, sTempFolder, BespokeStartToken, BespokeEndToken, "docx")
                     oZip.UpdateFile(IO.Path.Combine(sTempFolder, "word\endnotes.xml"), "word")
                 End If
             Catch ex As Exception
@@ -1088,7 +1088,7 @@ errcheck:
                 Dim sXMLPath As String
                 sXMLPath = IO.Path.Combine(sTempFolder, "word\comments.xml")
                 If IO.File.Exists(sXMLPath) Then
-                    oEx = MergeXMLRuns(sXMLPath, sTempFolder, "", "", "docx")
+                    oEx = MergeXMLRuns(sXMLPath, sTempFolder, BespokeStartToken, BespokeEndToken, "docx")
                     oZip.UpdateFile(IO.Path.Combine(sTempFolder, "word\comments.xml"), "word")
                 End If
             Catch ex As Exception
@@ -1104,7 +1104,7 @@ errcheck:
                 Dim sXMLPath As String
                 sXMLPath = IO.Path.Combine(sTempFolder, "word\commentsExtended.xml")
                 If IO.File.Exists(sXMLPath) Then
-                    oEx = MergeXMLRuns(sXMLPath, sTempFolder, "", "", "docx")
+                    oEx = MergeXMLRuns(sXMLPath, sTempFolder, BespokeStartToken, BespokeEndToken, "docx")
                     oZip.UpdateFile(IO.Path.Combine(sTempFolder, "word\commentsExtended.xml"), "word")
                 End If
             Catch ex As Exception
@@ -1187,7 +1187,7 @@ errcheck:
                 Dim sXMLPath As String
                 sXMLPath = IO.Path.Combine(sTempFolder, "xl\sharedStrings.xml")
                 If IO.File.Exists(sXMLPath) Then
-                    oEx = MergeXMLRuns(sXMLPath, sTempFolder, "", "", "xlsx")
+                    oEx = MergeXMLRuns(sXMLPath, sTempFolder, BespokeStartToken, BespokeEndToken, "xlsx")
                     oZip.UpdateFile(IO.Path.Combine(sTempFolder, "xl\sharedStrings.xml"), "xl")
                 End If
             Catch ex As Exception
@@ -1303,8 +1303,8 @@ errcheck:
         End If
 
         If String.IsNullOrEmpty(sStartToken) Then
-            ' Start and end tokens are paired by index, so [ goes with ] and { with }. Every
-            ' caller in this class passes empty tokens, so only these two pairs are applied.
+            ' Start and end tokens are paired by index, so [ goes with ] and { with }. With no
+            ' bespoke start token set, only these two pairs are applied.
             sWText = New String() {"[", "{"}
             sXMLText = New String() {"]", "}"}
         Else
