@@ -21,7 +21,7 @@ typedef uint16_t *BSTR;
 typedef struct { uint32_t d1; uint16_t d2, d3; uint8_t d4[8]; } GUID;
 typedef struct {
     uint16_t vt, r1, r2, r3;
-    union { int32_t l; VARIANT_BOOL b; BSTR s; struct { void *p1, *p2; } rec; } u;
+    union { int32_t l; BSTR s; struct { void *p1, *p2; } rec; } u;
 } VARIANT;
 
 #define S_OK 0
@@ -34,8 +34,6 @@ typedef struct {
 #define VT_EMPTY 0
 #define VT_I4 3
 #define VT_BSTR 8
-#define VT_BOOL 11
-#define VT_BYREF 0x4000
 
 /* Every object: its vtable, a thread-safe count, the one interface Guid it answers, and what
  * it owns. */
@@ -43,7 +41,7 @@ typedef struct Obj {
     void **vtbl;
     int refs;
     const GUID *iid;
-    struct Obj *owner;      /* held while this object lives: its application or document */
+    struct Obj *owner;      /* held while this object lives: the object that made it */
     struct Obj *child;      /* Documents or Workbooks of an application */
     struct Obj *options;    /* Word's Options */
     char *path;             /* the opened file */
@@ -155,30 +153,28 @@ static BSTR NewBstr(const char *s)
     return w;
 }
 
-static const VARIANT *Deref(const VARIANT *v)
-{
-    return (v && (v->vt & VT_BYREF)) ? (const VARIANT *)v->u.rec.p1 : v;
-}
-
 /* The path a VARIANT holds, or NULL. */
 static char *PathOf(const VARIANT *v)
 {
-    v = Deref(v);
     return (v && v->vt == VT_BSTR && v->u.s) ? Utf8(v->u.s) : NULL;
 }
 
 /* The number a VARIANT holds, or dflt when it is empty. */
 static int32_t NumberOf(const VARIANT *v, int32_t dflt)
 {
-    v = Deref(v);
     if (!v || v->vt == VT_EMPTY) return dflt;
     return v->vt == VT_I4 ? v->u.l : -1;
 }
 
-static HRESULT Remember(const char *path, char **slot)
+/* Hands out a document or workbook of owner for path (taken over), which must be readable. */
+static HRESULT OpenFile(Obj *owner, char *path, void **vtbl, const GUID *iid, Obj **out)
 {
-    if (!path || access(path, R_OK) != 0) return E_FAIL;
-    *slot = strdup(path);
+    if (!path || access(path, R_OK) != 0) {
+        free(path);
+        return E_FAIL;
+    }
+    *out = NewObj(vtbl, iid, owner);
+    (*out)->path = path;
     return S_OK;
 }
 
@@ -282,24 +278,17 @@ static HRESULT Documents_Open(Obj *o, VARIANT *file, VARIANT *a2, VARIANT *a3, V
                               VARIANT *a6, VARIANT *a7, VARIANT *a8, VARIANT *a9, VARIANT *a10, VARIANT *a11,
                               VARIANT *a12, VARIANT *a13, VARIANT *a14, VARIANT *a15, VARIANT *a16, Obj **out)
 {
-    char *path = PathOf(file);
-    Obj *doc = NewObj(DocumentVtbl, &IID_Document, o);
-    HRESULT hr = Remember(path, &doc->path);
-    free(path);
-    if (hr != S_OK) { Release(doc); return hr; }
-    *out = doc;
-    return S_OK;
+    return OpenFile(o, PathOf(file), DocumentVtbl, &IID_Document, out);
 }
 static void *DocumentsVtbl[] = {UNKNOWN_AND_DISPATCH, (void *)Documents_Open};
 
-static HRESULT Options_get(Obj *o, int i, VARIANT_BOOL *out) { *out = o->flags[i]; return S_OK; }
-static HRESULT Opt_get_CheckSpellingAsYouType(Obj *o, VARIANT_BOOL *out) { return Options_get(o, 0, out); }
+static HRESULT Opt_get_CheckSpellingAsYouType(Obj *o, VARIANT_BOOL *out) { *out = o->flags[0]; return S_OK; }
 static HRESULT Opt_put_CheckSpellingAsYouType(Obj *o, VARIANT_BOOL v) { o->flags[0] = v; return S_OK; }
-static HRESULT Opt_get_CheckGrammarAsYouType(Obj *o, VARIANT_BOOL *out) { return Options_get(o, 1, out); }
+static HRESULT Opt_get_CheckGrammarAsYouType(Obj *o, VARIANT_BOOL *out) { *out = o->flags[1]; return S_OK; }
 static HRESULT Opt_put_CheckGrammarAsYouType(Obj *o, VARIANT_BOOL v) { o->flags[1] = v; return S_OK; }
-static HRESULT Opt_get_CheckGrammarWithSpelling(Obj *o, VARIANT_BOOL *out) { return Options_get(o, 2, out); }
+static HRESULT Opt_get_CheckGrammarWithSpelling(Obj *o, VARIANT_BOOL *out) { *out = o->flags[2]; return S_OK; }
 static HRESULT Opt_put_CheckGrammarWithSpelling(Obj *o, VARIANT_BOOL v) { o->flags[2] = v; return S_OK; }
-static HRESULT Opt_get_ContextualSpeller(Obj *o, VARIANT_BOOL *out) { return Options_get(o, 3, out); }
+static HRESULT Opt_get_ContextualSpeller(Obj *o, VARIANT_BOOL *out) { *out = o->flags[3]; return S_OK; }
 static HRESULT Opt_put_ContextualSpeller(Obj *o, VARIANT_BOOL v) { o->flags[3] = v; return S_OK; }
 static void *OptionsVtbl[] = {UNKNOWN_AND_DISPATCH,
     (void *)Opt_get_CheckSpellingAsYouType, (void *)Opt_put_CheckSpellingAsYouType,
@@ -334,13 +323,7 @@ static HRESULT Workbooks_Open(Obj *o, BSTR file, VARIANT a2, VARIANT a3, VARIANT
                               VARIANT a7, VARIANT a8, VARIANT a9, VARIANT a10, VARIANT a11, VARIANT a12,
                               VARIANT a13, VARIANT a14, VARIANT a15, Obj **out)
 {
-    char *path = file ? Utf8(file) : NULL;
-    Obj *book = NewObj(WorkbookVtbl, &IID_Workbook, o);
-    HRESULT hr = Remember(path, &book->path);
-    free(path);
-    if (hr != S_OK) { Release(book); return hr; }
-    *out = book;
-    return S_OK;
+    return OpenFile(o, file ? Utf8(file) : NULL, WorkbookVtbl, &IID_Workbook, out);
 }
 static void *WorkbooksVtbl[] = {UNKNOWN_AND_DISPATCH, (void *)Workbooks_Open};
 
