@@ -105,7 +105,7 @@ Public Class DocManagerTests
     End Sub
 
     <Fact>
-    Public Sub SetEvlavelDocumentProperties_WritesPropertiesOfAnXlsxAndRefusesOtherTypes()
+    Public Sub SetEvlavelDocumentProperties_WritesPropertiesOfAnXlsxAndRefusesOtherTypesAndBrokenPackages()
         Dim sFolder As String = NewFolder()
         Dim sFile As String = Path.Combine(sFolder, "Book.xlsx")
         MakeXlsx(sFile, "<t>Total</t>")
@@ -118,6 +118,10 @@ Public Class DocManagerTests
         Assert.NotNull(oRet.DocManagerException)
         Assert.Equal(DocManagerResult.ExceptionCode.NoConverterForThisType, oRet.DocManagerExceptionCode)
         Assert.Contains("of type ""RTF""", oRet.DocManagerAdditionalOutput)
+
+        File.WriteAllText(Path.Combine(sFolder, "Broken.docx"), "not a package")
+        oRet = DocManager.SetEvlavelDocumentProperties(Path.Combine(sFolder, "Broken.docx"), "T1", "M1", "V1")
+        Assert.NotNull(oRet.DocManagerException)
     End Sub
 
     <Fact>

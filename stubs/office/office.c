@@ -19,7 +19,7 @@ typedef int32_t HRESULT;
 typedef int16_t VARIANT_BOOL;
 typedef uint16_t *BSTR;
 typedef struct { uint32_t d1; uint16_t d2, d3; uint8_t d4[8]; } GUID;
-typedef struct {
+typedef struct {  /* rec only pads the union to VARIANT's 16 bytes */
     uint16_t vt, r1, r2, r3;
     union { int32_t l; BSTR s; struct { void *p1, *p2; } rec; } u;
 } VARIANT;
