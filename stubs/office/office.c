@@ -226,6 +226,17 @@ static HRESULT Convert(const char *in, const char *target, const char *ext, cons
     return hr;
 }
 
+/* Boolean members: a get and a put for each held flag; the vtables say which member each is. */
+static HRESULT GetFlag0(Obj *o, VARIANT_BOOL *out) { *out = o->flags[0]; return S_OK; }
+static HRESULT PutFlag0(Obj *o, VARIANT_BOOL v) { o->flags[0] = v; return S_OK; }
+static HRESULT GetFlag1(Obj *o, VARIANT_BOOL *out) { *out = o->flags[1]; return S_OK; }
+static HRESULT PutFlag1(Obj *o, VARIANT_BOOL v) { o->flags[1] = v; return S_OK; }
+static HRESULT GetFlag2(Obj *o, VARIANT_BOOL *out) { *out = o->flags[2]; return S_OK; }
+static HRESULT PutFlag2(Obj *o, VARIANT_BOOL v) { o->flags[2] = v; return S_OK; }
+static HRESULT GetFlag3(Obj *o, VARIANT_BOOL *out) { *out = o->flags[3]; return S_OK; }
+static HRESULT PutFlag3(Obj *o, VARIANT_BOOL v) { o->flags[3] = v; return S_OK; }
+#define FLAG(i) (void *)GetFlag##i, (void *)PutFlag##i
+
 /* ---- Word ---- */
 
 static HRESULT Doc_get_Name(Obj *o, BSTR *out)
@@ -234,14 +245,6 @@ static HRESULT Doc_get_Name(Obj *o, BSTR *out)
     *out = NewBstr(slash ? slash + 1 : o->path);
     return S_OK;
 }
-static HRESULT Doc_get_GrammarChecked(Obj *o, VARIANT_BOOL *out) { *out = o->flags[0]; return S_OK; }
-static HRESULT Doc_put_GrammarChecked(Obj *o, VARIANT_BOOL v) { o->flags[0] = v; return S_OK; }
-static HRESULT Doc_get_SpellingChecked(Obj *o, VARIANT_BOOL *out) { *out = o->flags[1]; return S_OK; }
-static HRESULT Doc_put_SpellingChecked(Obj *o, VARIANT_BOOL v) { o->flags[1] = v; return S_OK; }
-static HRESULT Doc_get_ShowGrammaticalErrors(Obj *o, VARIANT_BOOL *out) { *out = o->flags[2]; return S_OK; }
-static HRESULT Doc_put_ShowGrammaticalErrors(Obj *o, VARIANT_BOOL v) { o->flags[2] = v; return S_OK; }
-static HRESULT Doc_get_ShowSpellingErrors(Obj *o, VARIANT_BOOL *out) { *out = o->flags[3]; return S_OK; }
-static HRESULT Doc_put_ShowSpellingErrors(Obj *o, VARIANT_BOOL v) { o->flags[3] = v; return S_OK; }
 
 /* Nothing is ever changed in the open file, so closing has nothing to save. */
 static HRESULT Doc_Close(Obj *o, VARIANT *save, VARIANT *format, VARIANT *route) { return S_OK; }
@@ -268,10 +271,8 @@ static HRESULT Doc_SaveAs2(Obj *o, VARIANT *file, VARIANT *format, VARIANT *a3, 
 }
 
 static void *DocumentVtbl[] = {UNKNOWN_AND_DISPATCH, (void *)Doc_get_Name,
-    (void *)Doc_get_GrammarChecked, (void *)Doc_put_GrammarChecked,
-    (void *)Doc_get_SpellingChecked, (void *)Doc_put_SpellingChecked,
-    (void *)Doc_get_ShowGrammaticalErrors, (void *)Doc_put_ShowGrammaticalErrors,
-    (void *)Doc_get_ShowSpellingErrors, (void *)Doc_put_ShowSpellingErrors,
+    FLAG(0) /* GrammarChecked */, FLAG(1) /* SpellingChecked */,
+    FLAG(2) /* ShowGrammaticalErrors */, FLAG(3) /* ShowSpellingErrors */,
     (void *)Doc_Close, (void *)Doc_Range, (void *)Doc_SaveAs2};
 
 static HRESULT Documents_Open(Obj *o, VARIANT *file, VARIANT *a2, VARIANT *a3, VARIANT *a4, VARIANT *a5,
@@ -282,19 +283,9 @@ static HRESULT Documents_Open(Obj *o, VARIANT *file, VARIANT *a2, VARIANT *a3, V
 }
 static void *DocumentsVtbl[] = {UNKNOWN_AND_DISPATCH, (void *)Documents_Open};
 
-static HRESULT Opt_get_CheckSpellingAsYouType(Obj *o, VARIANT_BOOL *out) { *out = o->flags[0]; return S_OK; }
-static HRESULT Opt_put_CheckSpellingAsYouType(Obj *o, VARIANT_BOOL v) { o->flags[0] = v; return S_OK; }
-static HRESULT Opt_get_CheckGrammarAsYouType(Obj *o, VARIANT_BOOL *out) { *out = o->flags[1]; return S_OK; }
-static HRESULT Opt_put_CheckGrammarAsYouType(Obj *o, VARIANT_BOOL v) { o->flags[1] = v; return S_OK; }
-static HRESULT Opt_get_CheckGrammarWithSpelling(Obj *o, VARIANT_BOOL *out) { *out = o->flags[2]; return S_OK; }
-static HRESULT Opt_put_CheckGrammarWithSpelling(Obj *o, VARIANT_BOOL v) { o->flags[2] = v; return S_OK; }
-static HRESULT Opt_get_ContextualSpeller(Obj *o, VARIANT_BOOL *out) { *out = o->flags[3]; return S_OK; }
-static HRESULT Opt_put_ContextualSpeller(Obj *o, VARIANT_BOOL v) { o->flags[3] = v; return S_OK; }
 static void *OptionsVtbl[] = {UNKNOWN_AND_DISPATCH,
-    (void *)Opt_get_CheckSpellingAsYouType, (void *)Opt_put_CheckSpellingAsYouType,
-    (void *)Opt_get_CheckGrammarAsYouType, (void *)Opt_put_CheckGrammarAsYouType,
-    (void *)Opt_get_CheckGrammarWithSpelling, (void *)Opt_put_CheckGrammarWithSpelling,
-    (void *)Opt_get_ContextualSpeller, (void *)Opt_put_ContextualSpeller};
+    FLAG(0) /* CheckSpellingAsYouType */, FLAG(1) /* CheckGrammarAsYouType */,
+    FLAG(2) /* CheckGrammarWithSpelling */, FLAG(3) /* ContextualSpeller */};
 
 static HRESULT Word_get_Documents(Obj *o, Obj **out) { return HandOut(o->child, out); }
 static HRESULT Word_get_Options(Obj *o, Obj **out) { return HandOut(o->options, out); }
@@ -328,11 +319,9 @@ static HRESULT Workbooks_Open(Obj *o, BSTR file, VARIANT a2, VARIANT a3, VARIANT
 static void *WorkbooksVtbl[] = {UNKNOWN_AND_DISPATCH, (void *)Workbooks_Open};
 
 static HRESULT Excel_get_Workbooks(Obj *o, Obj **out) { return HandOut(o->child, out); }
-static HRESULT Excel_get_DisplayAlerts(Obj *o, VARIANT_BOOL *out) { *out = o->flags[0]; return S_OK; }
-static HRESULT Excel_put_DisplayAlerts(Obj *o, VARIANT_BOOL v) { o->flags[0] = v; return S_OK; }
 static HRESULT Excel_Quit(Obj *o) { return S_OK; }
-static void *ExcelVtbl[] = {UNKNOWN_AND_DISPATCH, (void *)Excel_get_Workbooks, (void *)Excel_get_DisplayAlerts,
-    (void *)Excel_put_DisplayAlerts, (void *)Excel_Quit};
+static void *ExcelVtbl[] = {UNKNOWN_AND_DISPATCH, (void *)Excel_get_Workbooks, FLAG(0) /* DisplayAlerts */,
+    (void *)Excel_Quit};
 
 /* ---- creation ---- */
 
