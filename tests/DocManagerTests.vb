@@ -69,7 +69,9 @@ Public Class DocManagerTests
 
         oRet = DocManager.ConvertToXLSX(sFolder & "\Book.xlsx", sOther)
         Assert.Null(oRet.DocManagerException)
-        Assert.Equal(bBefore, File.ReadAllBytes(Path.Combine(sOther, "Book.xlsx")))
+        Assert.Equal(DocManagerResult.AdditionalOutputCode.SuccessfullyConvertedOriginalCopiedToNewLocation, oRet.DocManagerAdditionalOutputCode)
+        Assert.Equal(Path.Combine(sOther, "Book.xlsx"), oRet.Output)
+        Assert.Equal(bBefore, File.ReadAllBytes(oRet.Output))
     End Sub
 
     <Fact>

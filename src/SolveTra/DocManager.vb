@@ -716,8 +716,9 @@ errcheck:
                     Else
                         ' Different locations. Copy over the original file
                         IO.File.Copy(sOriginal, sFinalFile, True)
-                        oRet.DocManagerAdditionalOutputCode = DocManagerResult.AdditionalOutputCode.Info
+                        oRet.DocManagerAdditionalOutputCode = DocManagerResult.AdditionalOutputCode.SuccessfullyConvertedOriginalCopiedToNewLocation
                         oRet.DocManagerAdditionalOutput = "Original file was converted successfully. Copied to new location."
+                        oRet.Output = sFinalFile
                     End If
 
                     ' Make sure final file is not read only and has the correct timestamp
