@@ -97,13 +97,13 @@ Public Class DocManagerTests
         Assert.Null(oRet.DocManagerException)
         AssertProperties(sFile, "T1", "M1", "V1")
         AssertFields(sFile, "T1", "V1")
-        Assert.Equal(1, ReadPart(sFile, "_rels/.rels").SelectNodes("//*[@Target='custom.xml']").Count)
+        Assert.Equal(1, ReadPart(sFile, "_rels/.rels").SelectNodes("//*[@Target='docProps/custom.xml' and @Type='http://schemas.openxmlformats.org/officeDocument/2006/relationships/custom-properties']").Count)
 
         oRet = DocManager.SetEvlavelDocumentProperties(sFile, "T2", "M2", "V2")
         Assert.Null(oRet.DocManagerException)
         AssertProperties(sFile, "T2", "M2", "V2")
         AssertFields(sFile, "T2", "V2")
-        Assert.Equal(1, ReadPart(sFile, "_rels/.rels").SelectNodes("//*[@Target='custom.xml']").Count)
+        Assert.Equal(1, ReadPart(sFile, "_rels/.rels").SelectNodes("//*[@Target='docProps/custom.xml' and @Type='http://schemas.openxmlformats.org/officeDocument/2006/relationships/custom-properties']").Count)
     End Sub
 
     <Fact>

@@ -2025,7 +2025,7 @@ errcheck:
 
                 Dim oElem As XmlElement
 
-                oElem = oDoc.SelectSingleNode("w:Relationships/w:Relationship[@Target=""custom.xml""]", ons)
+                oElem = oDoc.SelectSingleNode("w:Relationships/w:Relationship[@Target=""docProps/custom.xml""]", ons)
 
                 If oElem Is Nothing Then
                     ' Find the id of the last item in .rels
@@ -2058,11 +2058,11 @@ errcheck:
                     oElem.Attributes.SetNamedItem(oAttr)
 
                     oAttr = oDoc.CreateAttribute("Type")
-                    oAttr.Value = "http://schemas.openxmlformats.org/officeDocument/2006/relationships/xml"
+                    oAttr.Value = "http://schemas.openxmlformats.org/officeDocument/2006/relationships/custom-properties"
                     oElem.Attributes.SetNamedItem(oAttr)
 
                     oAttr = oDoc.CreateAttribute("Target")
-                    oAttr.Value = "custom.xml"
+                    oAttr.Value = "docProps/custom.xml"
                     oElem.Attributes.SetNamedItem(oAttr)
 
                     oDoc.Save(IO.Path.Combine(sTempFolder, "_rels\.rels"))
