@@ -111,9 +111,18 @@ Public Class DocManagerTests
         Dim sFolder As String = NewFolder()
         Dim sFile As String = Path.Combine(sFolder, "Book.xlsx")
         MakeXlsx(sFile, "<t>Total</t>")
+        Dim sLetter As String = Path.Combine(sFolder, "Letter.docx")
+        MakeDocx(sLetter, Field("EvlavelTrackReference", "old"))
+        ' Calls in one second share a temp folder, and nothing of the .docx may reach the .xlsx.
+        Dim iSecond As Integer = Date.Now.Second
+        While Date.Now.Second = iSecond
+            Threading.Thread.Sleep(5)
+        End While
+        Assert.Null(DocManager.SetEvlavelDocumentProperties(sLetter, "T0", "M0", "V0").DocManagerException)
         Dim oRet As DocManagerResult = DocManager.SetEvlavelDocumentProperties(sFile, "T1", "M1", "V1")
         Assert.Null(oRet.DocManagerException)
         AssertProperties(sFile, "T1", "M1", "V1")
+        Assert.Null(ReadPart(sFile, "word/document.xml"))
 
         MakeRtf(Path.Combine(sFolder, "Letter.rtf"), "Dear [ClientName],")
         oRet = DocManager.SetEvlavelDocumentProperties(Path.Combine(sFolder, "Letter.rtf"), "T1", "M1", "V1")

@@ -2360,6 +2360,14 @@ errcheck:
         Catch ex As Exception
         End Try
 
+        ' The temp folder goes, so a later call in the same second reads nothing of this package.
+        Try
+            If IO.Directory.Exists(sTempFolder) Then
+                IO.Directory.Delete(sTempFolder, True)
+            End If
+        Catch
+        End Try
+
         ' Output is not set. Success is signalled by DocManagerException being Nothing.
         oDMRetExc.DocManagerException = oRet
         Return oDMRetExc
