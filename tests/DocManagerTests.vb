@@ -198,6 +198,7 @@ Public Class DocManagerTests
         Assert.Equal(DocManagerResult.AdditionalOutputCode.Info, oRet.DocManagerAdditionalOutputCode)
         Assert.Contains("Dear [ClientName],", Texts(sFile, "word/document.xml"))
         Assert.NotEqual(Stamp, ReadPart(sFile, "evlavel.xml").DocumentElement.GetAttribute("lastevlavelsave"))
+        Assert.Equal(1, ReadPart(sFile, "_rels/.rels").SelectNodes("//*[@Target='evlavel.xml']").Count)
     End Sub
 
     <Fact>

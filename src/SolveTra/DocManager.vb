@@ -1783,9 +1783,9 @@ errcheck:
 
             Dim sXMLPath As String
             sXMLPath = IO.Path.Combine(sTempFolder, "evlavel.xml")
-            'If the evlavel XML file doesn't exist, then let's not waste too much time figuring out
-            'if a lastsave property exists.
-            If IO.File.Exists(sXMLPath) Then
+            'The package's own entry decides: a copy that GetEvlavelXML extracted from the original
+            'may already stand in the temp folder.
+            If oZip.ContainsEntry("evlavel.xml") Then
                 bPreviouslyConverted = True
             End If
 
