@@ -91,7 +91,7 @@ Public Class DocManagerTests
     <Fact>
     Public Sub SetEvlavelDocumentProperties_WritesPropertiesAndFieldsOfADocxAndReplacesThemAfter()
         Dim sFile As String = Path.Combine(NewFolder(), "Letter.docx")
-        MakeDocx(sFile, Field("EvlavelTrackReference", "old") & Field("EvlavelVersionNumber", "0"))
+        MakeDocx(sFile, Field("EvlavelTrackReference", "old") & Field("EvlavelVersionNumber", "0") & Field("EvlavelVersionNumber", Nothing))
 
         Dim oRet As DocManagerResult = DocManager.SetEvlavelDocumentProperties(sFile, "T1", "M1", "V1")
         Assert.Null(oRet.DocManagerException)
@@ -257,11 +257,11 @@ Public Class DocManagerTests
         Assert.Contains("Dear <<ClientName>>,", Texts(oRet.Output, "word/document.xml"))
     End Sub
 
-    ''' <summary>A paragraph holding a DOCPROPERTY field that shows sShown.</summary>
+    ''' <summary>A paragraph holding a DOCPROPERTY field that shows sShown, or nothing when sShown is Nothing.</summary>
     Private Shared Function Field(ByVal sName As String, ByVal sShown As String) As String
         Return "<w:p><w:r><w:fldChar w:fldCharType=""begin""/></w:r><w:r><w:instrText xml:space=""preserve""> DOCPROPERTY " & sName &
-            " \* MERGEFORMAT </w:instrText></w:r><w:r><w:fldChar w:fldCharType=""separate""/></w:r><w:r><w:t>" & sShown &
-            "</w:t></w:r><w:r><w:fldChar w:fldCharType=""end""/></w:r></w:p>"
+            " \* MERGEFORMAT </w:instrText></w:r><w:r><w:fldChar w:fldCharType=""separate""/></w:r>" & If(sShown Is Nothing, "", "<w:r><w:t>" & sShown &
+            "</w:t></w:r>") & "<w:r><w:fldChar w:fldCharType=""end""/></w:r></w:p>"
     End Function
 
     ''' <summary>The three properties, with pids 3, 4 and 5 and no others.</summary>

@@ -2276,8 +2276,10 @@ errcheck:
                         If Not oNoListElem Is Nothing Then
                             oNoListElem = oNoListElem.NextSibling
                             If Not oNoListElem Is Nothing Then
+                                ' A field that shows nothing has no w:t there, and only its
+                                ' instruction is rewritten.
                                 oNoListElem = oNoListElem.SelectSingleNode("w:t", xNamespaceManager)
-                                oNoListElem.InnerText = sEvlavelTrackReference
+                                If Not oNoListElem Is Nothing Then oNoListElem.InnerText = sEvlavelTrackReference
                             End If
                         End If
 
@@ -2310,8 +2312,10 @@ errcheck:
                         If Not oNoListElem Is Nothing Then
                             oNoListElem = oNoListElem.NextSibling
                             If Not oNoListElem Is Nothing Then
+                                ' A field that shows nothing has no w:t there, and only its
+                                ' instruction is rewritten.
                                 oNoListElem = oNoListElem.SelectSingleNode("w:t", xNamespaceManager)
-                                oNoListElem.InnerText = sEvlavelVersionNumber
+                                If Not oNoListElem Is Nothing Then oNoListElem.InnerText = sEvlavelVersionNumber
                             End If
                         End If
 
