@@ -163,13 +163,18 @@ Public Class DocManagerTests
     End Sub
 
     <Fact>
-    Public Sub ConvertDocument_MergesTwoSplitFieldsInOneParagraph()
+    Public Sub ConvertDocument_MergesTwoSplitFieldsInOneParagraphAndLeavesTheRunsAroundThem()
         Dim sFolder As String = NewFolder()
-        MakeRtf(Path.Combine(sFolder, "Letter.rtf"), "Dear [Cli{\b ent}Name] of [Mat{\b ter}]")
+        MakeRtf(Path.Combine(sFolder, "Letter.rtf"), "Dear [Cli{\b ent}Name] of [Mat{\b ter}] and {\b more}\par Dear [Cli{\b ent}Name] of [X] and {\b more}\par Dear [Client] plain {\b bold}\tab more\line [Mat{\b ter}]" &
+                "\par Dear [Cli{\b ent}Name] of [Mat{\b ter}]\tab Ref {\b more}")
 
         Dim oRet As DocManagerResult = DocManager.ConvertDocument(sFolder & "\Letter.rtf", "")
         Assert.Null(oRet.DocManagerException)
-        Assert.Contains("Dear [ClientName] of [Matter]", Texts(oRet.Output, "word/document.xml"))
+        Dim oTexts As List(Of String) = Texts(oRet.Output, "word/document.xml")
+        Assert.Equal(New String() {"Dear [ClientName] of [Matter] and ", "more", "Dear [ClientName] of [X] and ", "more", "Dear [Client] plain ", "bold", "more", "[Matter]"},
+                     oTexts.GetRange(0, 8))
+        ' The field closes in a run that holds a tab too: nothing of that run may be lost.
+        Assert.Equal("Dear [ClientName] of [Matter]Ref more", String.Concat(oTexts.Skip(8)))
     End Sub
 
     <Fact>
@@ -218,11 +223,12 @@ Public Class DocManagerTests
     <Fact>
     Public Sub ConvertDocument_MergesASplitRichTextSharedString()
         Dim sFolder As String = NewFolder()
-        MakeXlsx(Path.Combine(sFolder, "Book.xlsx"), "<r><t>Dear {Cli</t></r><r><rPr><b/></rPr><t>ent</t></r><r><t>Name}</t></r>")
+        MakeXlsx(Path.Combine(sFolder, "Book.xlsx"), "<r><t>Dear {Cli</t></r><r><rPr><b/></rPr><t>ent</t></r><r><t xml:space=""preserve"">Name} of {X} and </t></r><r><rPr><b/></rPr><t>bold</t></r>" &
+                 "<r><t xml:space=""preserve""> {Mat</t></r><r><rPr><b/></rPr><t>ter</t></r><r><t>} of {Y</t></r><r><rPr><i/></rPr><t>ear}</t></r><r><rPr><b/></rPr><t>end</t></r>")
 
         Dim oRet As DocManagerResult = DocManager.ConvertDocument(sFolder & "\Book.xlsx", "")
         Assert.Null(oRet.DocManagerException)
-        Assert.Contains("Dear {ClientName}", Texts(Path.Combine(sFolder, "Book.xlsx"), "xl/sharedStrings.xml"))
+        Assert.Equal(New String() {"Dear {ClientName} of {X} and ", "bold", " {Matter} of {Year}", "end"}, Texts(Path.Combine(sFolder, "Book.xlsx"), "xl/sharedStrings.xml"))
     End Sub
 
     <Fact>

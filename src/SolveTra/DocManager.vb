@@ -1238,7 +1238,7 @@ errcheck:
     ''' combined text holds the end token, then removes the runs that were read. Example: runs "Dear
     ''' [Cli", "ent", "Name]," become one run "Dear [ClientName],", and the second and third runs
     ''' go. The first run's formatting then covers the whole field. If no end token appears before
-    ''' the paragraph ends, nothing is changed.
+    ''' the paragraph ends, or a run without exactly one text comes first, nothing is changed.
     ''' </summary>
     Private Shared Function MergeXMLRuns(ByVal sPath As String, ByVal sTempFolder As String, ByVal sStartToken As String, _
                                             ByVal sEndToken As String, ByVal sTypeOfDoc As String) As Exception
@@ -1393,9 +1393,9 @@ errcheck:
                                     oText = TryCast(oSubNodes.Item(iLoop2).ChildNodes.Item(0), XmlText)
 
                                     ' A run whose text already holds the end token is left as it
-                                    ' is. Only text without an end token starts gathering of the
-                                    ' runs that follow.
-                                    If oText IsNot Nothing AndAlso oText.InnerText.IndexOf(sSecondTokenInput) < 0 Then
+                                    ' is. Only text with a start token and without an end token
+                                    ' starts gathering of the runs that follow.
+                                    If oText IsNot Nothing AndAlso oText.InnerText.IndexOf(sFirstTokenImput) > -1 AndAlso oText.InnerText.IndexOf(sSecondTokenInput) < 0 Then
 
                                         ' No end token in this run. Read the text of this run and the
                                         ' following ones until we have the end token.
@@ -1405,10 +1405,14 @@ errcheck:
                                             oSubNodeR = oRun.SelectNodes("w:r", xNamespaceManager).Item(iElementLoop1)
                                             oText = Nothing
 
-                                            ' Only runs with exactly one w:t add to the combined
-                                            ' text. Runs with none, such as breaks, tabs or field
-                                            ' codes, or with several, add nothing.
-                                            If oSubNodeR.SelectNodes("w:t", xNamespaceManager).Count = 1 Then
+                                            ' The start run adds the text that holds the start
+                                            ' token. After it, only runs with exactly one w:t add
+                                            ' to the combined text. A run with none, such as a
+                                            ' break, tab or field code, or with several, ends the
+                                            ' gathering and nothing is merged.
+                                            If iElementLoop1 = iLoop1 Then
+                                                oText = TryCast(oSubNodes.Item(iLoop2).ChildNodes.Item(0), XmlText)
+                                            ElseIf oSubNodeR.SelectNodes("w:t", xNamespaceManager).Count = 1 Then
                                                 oText = TryCast(oSubNodeR.SelectSingleNode("w:t", xNamespaceManager).ChildNodes.Item(0), XmlText)
                                             End If
 
@@ -1416,13 +1420,14 @@ errcheck:
                                                 sCombined = sCombined & oText.InnerText
                                                 ' With two start tokens in play, the end token of
                                                 ' the first field is not a stopping point. Text is
-                                                ' gathered up to the last run of the paragraph and
-                                                ' everything is folded into the start run.
+                                                ' gathered until its last end token follows its last
+                                                ' start token, or up to the last run of the
+                                                ' paragraph, and is folded into the start run.
                                                 If bContinues Then
-                                                    If iElementLoop1 = iNodes - 1 Then
-                                                        ' We've read up to the last run of the paragraph. Put everything
-                                                        ' into the first run and remove the runs after it.
-                                                        oText = TryCast(oSubNode.SelectSingleNode("w:t", xNamespaceManager).ChildNodes.Item(0), XmlText)
+                                                    If iElementLoop1 = iNodes - 1 OrElse sCombined.LastIndexOf(sSecondTokenInput) > sCombined.LastIndexOf(sFirstTokenImput) Then
+                                                        ' Every field read is closed, or we've read up to the last run of the
+                                                        ' paragraph. Put everything into the first run and remove the runs after it.
+                                                        oText = TryCast(oSubNodes.Item(iLoop2).ChildNodes.Item(0), XmlText)
                                                         oText.InnerText = sCombined
                                                         ' Runs are removed from the last one read back to
                                                         ' the one after the start run. Counting down keeps
@@ -1450,9 +1455,9 @@ errcheck:
                                                 End If
 
                                                 ' If the run that closed the field also opens
-                                                ' another one, gathering carries on to the end of
-                                                ' the paragraph, as in the two-start case.
-                                                If oText.InnerText.IndexOf(sFirstTokenImput) > -1 Then
+                                                ' another one and leaves it open, gathering carries
+                                                ' on as in the two-start case.
+                                                If sCombined.LastIndexOf(sFirstTokenImput) > sCombined.LastIndexOf(sSecondTokenInput) Then
                                                     ' This run starts another token too
                                                     bContinues = True
                                                     iElementLoop1 = iElementLoop1 + 1
@@ -1461,7 +1466,7 @@ errcheck:
 
                                                 'Now we have a fully valid pair of open and close field tokens.
                                                 'Put the combined text into the first run and remove the runs after it.
-                                                oText = TryCast(oSubNode.SelectSingleNode("w:t", xNamespaceManager).ChildNodes.Item(0), XmlText)
+                                                oText = TryCast(oSubNodes.Item(iLoop2).ChildNodes.Item(0), XmlText)
                                                 oText.InnerText = sCombined
                                                 While iElementLoop1 > iLoop1
                                                     'Remove everything past here
@@ -1472,7 +1477,7 @@ errcheck:
                                                 End While
                                                 Exit While
                                             End If
-                                            iElementLoop1 = iElementLoop1 + 1
+                                            Exit While
                                         End While
                                     End If
                                 End If
@@ -1535,9 +1540,9 @@ errcheck:
                             oSubNode = oSiNode.SelectNodes("s:r", xNamespaceManager).Item(iLoop1)
                             oText = TryCast(oSubNode.SelectSingleNode("s:t", xNamespaceManager).ChildNodes.Item(0), XmlText)
 
-                            If oText IsNot Nothing AndAlso oText.InnerText.IndexOf(sSecondTokenInput) < 0 Then
+                            If oText IsNot Nothing AndAlso oText.InnerText.IndexOf(sFirstTokenImput) > -1 AndAlso oText.InnerText.IndexOf(sSecondTokenInput) < 0 Then
 
-                                'No end token in this run. Read the text of this run and the following
+                                'A start token and no end token in this run. Read the text of this run and the following
                                 'ones until we have the end token.
                                 sCombined = String.Empty
                                 iElementLoop1 = iLoop1
@@ -1547,13 +1552,13 @@ errcheck:
                                     sCombined = sCombined & oText.InnerText
 
                                     ' Same rules as the docx branch written as one If chain. With
-                                    ' two starts, text is gathered to the end. Otherwise gathering
-                                    ' stops at the first end token, unless the closing run opens a
-                                    ' new field.
+                                    ' two starts, text is gathered until every field read is closed,
+                                    ' or to the end. Otherwise gathering stops at the first end
+                                    ' token, unless the closing run leaves a new field open.
                                     If bContinues Then
-                                        If iElementLoop1 = iNodes - 1 Then
-                                            'We've read up to the last run of the element. Put everything
-                                            'into the first run and remove the runs after it.
+                                        If iElementLoop1 = iNodes - 1 OrElse sCombined.LastIndexOf(sSecondTokenInput) > sCombined.LastIndexOf(sFirstTokenImput) Then
+                                            'Every field read is closed, or we've read up to the last run of the
+                                            'element. Put everything into the first run and remove the runs after it.
                                             oText = TryCast(oSubNode.SelectSingleNode("s:t", xNamespaceManager).ChildNodes.Item(0), XmlText)
                                             oText.InnerText = sCombined
                                             While iElementLoop1 > iLoop1
@@ -1569,7 +1574,7 @@ errcheck:
                                     ElseIf sCombined.IndexOf(sSecondTokenInput) < 0 Then
                                         'Still no end token, read on
                                         iElementLoop1 = iElementLoop1 + 1
-                                    ElseIf oText.InnerText.IndexOf(sFirstTokenImput) > -1 Then
+                                    ElseIf sCombined.LastIndexOf(sFirstTokenImput) > sCombined.LastIndexOf(sSecondTokenInput) Then
                                         'This run starts another token too
                                         bContinues = True
                                         iElementLoop1 = iElementLoop1 + 1
