@@ -131,7 +131,7 @@ Public Class DocManager
         Dim oTempDoc As Word.Document = Nothing
         Dim oRet As New DocManagerResult
         Dim oTempRet As DocManagerResult
-        Dim sOldPath As String = String.Empty
+        Dim sTempFolder As String = String.Empty
         Dim sCopyOfOriginal As String
         Dim sConvertedFile As String
         Dim bWordProset As Boolean
@@ -167,7 +167,7 @@ Public Class DocManager
         If oTempRet.DocManagerException IsNot Nothing Then
             Return oTempRet
         Else
-            sOldPath = oTempRet.Output
+            sTempFolder = oTempRet.Output
         End If
         oTempRet = Nothing
 
@@ -176,25 +176,25 @@ Public Class DocManager
         sFilePath = String.Empty
         ' Each check helper fills oRet and deletes the temp folder itself on failure, so this
         ' method only has to return.
-        If Not ExtractFilePath(sOriginal, sOldPath, oRet, sFileName, sFilePath) Then
+        If Not ExtractFilePath(sOriginal, sTempFolder, oRet, sFileName, sFilePath) Then
             Return oRet
         End If
 
         oRet.CurrentAction = "Check target path"
         ' sPath is ByRef in CheckTargetPath. A blank target becomes the original's folder here,
         ' and every later Path.Combine with sPath depends on that.
-        If Not CheckTargetPath(oRet, sOldPath, sFilePath, sPath) Then
+        If Not CheckTargetPath(oRet, sTempFolder, sFilePath, sPath) Then
             Return oRet
         End If
 
         oRet.CurrentAction = "Check original file"
-        If Not CheckOriginalFile(sOriginal, oRet, sOldPath) Then
+        If Not CheckOriginalFile(sOriginal, oRet, sTempFolder) Then
             Return oRet
         End If
 
         oRet.CurrentAction = "Extract File Extension"
         sFileExtension = String.Empty
-        If Not ExtractFileExtension(sOriginal, sOldPath, sFileName, oRet, sFileExtension) Then
+        If Not ExtractFileExtension(sOriginal, sTempFolder, sFileName, oRet, sFileExtension) Then
             Return oRet
         Else
             ' We'll have a short cut here. If the original document is a .docx, we simply
@@ -214,8 +214,8 @@ Public Class DocManager
                 oRet.DocManagerExceptionCode = DocManagerResult.ExceptionCode.NoConverterForThisType
                 oRet.DocManagerException = oExcept
                 Try
-                    If IO.Directory.Exists(sOldPath) Then
-                        IO.Directory.Delete(sOldPath, True)
+                    If IO.Directory.Exists(sTempFolder) Then
+                        IO.Directory.Delete(sTempFolder, True)
                     End If
                 Catch
                 End Try
@@ -238,7 +238,7 @@ Public Class DocManager
             ' evlavel document properties
             ' If it doesn't exist, we need to copy the original file into position
 
-            Dim oEvlavelXML As XmlDocument = GetEvlavelXML(sOriginal, sOldPath)
+            Dim oEvlavelXML As XmlDocument = GetEvlavelXML(sOriginal, sTempFolder)
             Dim dt As Date = IO.File.GetLastWriteTime(sOriginal)
             Dim bd As Int64
             Dim od As Int64
@@ -296,8 +296,8 @@ Public Class DocManager
 
                     ' Finally, delete the temp path
                     Try
-                        If IO.Directory.Exists(sOldPath) Then
-                            IO.Directory.Delete(sOldPath, True)
+                        If IO.Directory.Exists(sTempFolder) Then
+                            IO.Directory.Delete(sTempFolder, True)
                         End If
                     Catch
                     End Try
@@ -307,8 +307,8 @@ Public Class DocManager
                     oRet.DocManagerExceptionCode = DocManagerResult.ExceptionCode.FileAccessError
                     oRet.DocManagerException = ex
                     Try
-                        If IO.Directory.Exists(sOldPath) Then
-                            IO.Directory.Delete(sOldPath, True)
+                        If IO.Directory.Exists(sTempFolder) Then
+                            IO.Directory.Delete(sTempFolder, True)
                         End If
                     Catch
                     End Try
@@ -321,27 +321,27 @@ Public Class DocManager
         sCopyOfOriginal = String.Empty
         sConvertedFile = String.Empty
         Try
-            sCopyOfOriginal = IO.Path.Combine(sOldPath, sFileName)
+            sCopyOfOriginal = IO.Path.Combine(sTempFolder, sFileName)
             ' The copy keeps the original's name. For a .docx that is also the converted path, so
             ' Word saves over the file it has open.
             IO.File.Copy(sOriginal, sCopyOfOriginal, True)
 
             Dim iDot As Integer = sFileName.LastIndexOf(".")
             If iDot < 0 Then
-                sConvertedFile = IO.Path.Combine(sOldPath, sFileName & ".docx")
+                sConvertedFile = IO.Path.Combine(sTempFolder, sFileName & ".docx")
                 sFinalFile = IO.Path.Combine(sPath, sFileName & ".docx")
             Else
                 ' Only the last extension is replaced, so "report.v2.rtf" becomes
                 ' "report.v2.docx".
-                sConvertedFile = IO.Path.Combine(sOldPath, sFileName.Substring(0, iDot) & ".docx")
+                sConvertedFile = IO.Path.Combine(sTempFolder, sFileName.Substring(0, iDot) & ".docx")
                 sFinalFile = IO.Path.Combine(sPath, sFileName.Substring(0, iDot) & ".docx")
             End If
         Catch ex As Exception
             oRet.DocManagerExceptionCode = DocManagerResult.ExceptionCode.FileAccessError
             oRet.DocManagerException = ex
             Try
-                If IO.Directory.Exists(sOldPath) Then
-                    IO.Directory.Delete(sOldPath, True)
+                If IO.Directory.Exists(sTempFolder) Then
+                    IO.Directory.Delete(sTempFolder, True)
                 End If
             Catch
             End Try
@@ -357,8 +357,8 @@ Public Class DocManager
             oRet.DocManagerExceptionCode = DocManagerResult.ExceptionCode.FileAccessError
             oRet.DocManagerException = ex
             Try
-                If IO.Directory.Exists(sOldPath) Then
-                    IO.Directory.Delete(sOldPath, True)
+                If IO.Directory.Exists(sTempFolder) Then
+                    IO.Directory.Delete(sTempFolder, True)
                 End If
             Catch
             End Try
@@ -375,8 +375,8 @@ Public Class DocManager
             oRet.DocManagerExceptionCode = DocManagerResult.ExceptionCode.MicrosoftApplicationError
             oRet.DocManagerException = ex
             Try
-                If IO.Directory.Exists(sOldPath) Then
-                    IO.Directory.Delete(sOldPath, True)
+                If IO.Directory.Exists(sTempFolder) Then
+                    IO.Directory.Delete(sTempFolder, True)
                 End If
             Catch
             End Try
@@ -491,7 +491,7 @@ Public Class DocManager
             Dim exKH As Exception
             ' SetEvlavelXML and MergeDocXRuns each open and save sConvertedFile as a zip in turn,
             ' after Word has let go of it.
-            exKH = SetEvlavelXML(sConvertedFile, sOldPath)
+            exKH = SetEvlavelXML(sConvertedFile, sTempFolder)
             If exKH IsNot Nothing Then
                 oRet.DocManagerExceptionCode = DocManagerResult.ExceptionCode.ArchiveHandlerError
                 oRet.DocManagerException = exKH
@@ -503,7 +503,7 @@ Public Class DocManager
         ' Combine the runs in the docx
         Try
             Dim exRun As Exception
-            exRun = MergeDocXRuns(sConvertedFile, sOldPath)
+            exRun = MergeDocXRuns(sConvertedFile, sTempFolder)
             If exRun IsNot Nothing Then
                 oRet.DocManagerExceptionCode = DocManagerResult.ExceptionCode.ParseError
                 oRet.DocManagerException = exRun
@@ -560,8 +560,8 @@ errcheck:
         Catch
         End Try
         Try
-            If IO.Directory.Exists(sOldPath) Then
-                IO.Directory.Delete(sOldPath, True)
+            If IO.Directory.Exists(sTempFolder) Then
+                IO.Directory.Delete(sTempFolder, True)
             End If
         Catch
         End Try
@@ -590,7 +590,7 @@ errcheck:
         Dim oTempDoc As Excel.Workbook = Nothing
         Dim oRet As New DocManagerResult
         Dim oTempRet As DocManagerResult
-        Dim sOldPath As String = String.Empty
+        Dim sTempFolder As String = String.Empty
         Dim sCopyOfOriginal As String
         Dim sConvertedFile As String
         Dim sFileName As String
@@ -616,30 +616,30 @@ errcheck:
         If oTempRet.DocManagerException IsNot Nothing Then
             Return oTempRet
         Else
-            sOldPath = oTempRet.Output
+            sTempFolder = oTempRet.Output
         End If
         oTempRet = Nothing
 
         oRet.CurrentAction = "Extract File Name"
         sFileName = String.Empty
         sFilePath = String.Empty
-        If Not ExtractFilePath(sOriginal, sOldPath, oRet, sFileName, sFilePath) Then
+        If Not ExtractFilePath(sOriginal, sTempFolder, oRet, sFileName, sFilePath) Then
             Return oRet
         End If
 
         oRet.CurrentAction = "Check target path"
-        If Not CheckTargetPath(oRet, sOldPath, sFilePath, sPath) Then
+        If Not CheckTargetPath(oRet, sTempFolder, sFilePath, sPath) Then
             Return oRet
         End If
 
         oRet.CurrentAction = "Check original file"
-        If Not CheckOriginalFile(sOriginal, oRet, sOldPath) Then
+        If Not CheckOriginalFile(sOriginal, oRet, sTempFolder) Then
             Return oRet
         End If
 
         oRet.CurrentAction = "Extract File Extension"
         sFileExtension = String.Empty
-        If Not ExtractFileExtension(sOriginal, sOldPath, sFileName, oRet, sFileExtension) Then
+        If Not ExtractFileExtension(sOriginal, sTempFolder, sFileName, oRet, sFileExtension) Then
             Return oRet
         Else
             ' We'll have a short cut here. If the original document is a .xlsx, we simply
@@ -657,8 +657,8 @@ errcheck:
                 oRet.DocManagerExceptionCode = DocManagerResult.ExceptionCode.NoConverterForThisType
                 oRet.DocManagerException = oExcept
                 Try
-                    If IO.Directory.Exists(sOldPath) Then
-                        IO.Directory.Delete(sOldPath, True)
+                    If IO.Directory.Exists(sTempFolder) Then
+                        IO.Directory.Delete(sTempFolder, True)
                     End If
                 Catch
                 End Try
@@ -683,7 +683,7 @@ errcheck:
             ' evlavel document properties
             ' If it doesn't exist, we need to copy the original file into position
 
-            Dim oEvlavelXML As XmlDocument = GetEvlavelXML(sOriginal, sOldPath)
+            Dim oEvlavelXML As XmlDocument = GetEvlavelXML(sOriginal, sTempFolder)
             Dim dt As Date = IO.File.GetLastWriteTime(sOriginal)
             Dim bd As Int64
             Dim od As Int64
@@ -727,8 +727,8 @@ errcheck:
 
                     ' Finally, delete the temp path
                     Try
-                        If IO.Directory.Exists(sOldPath) Then
-                            IO.Directory.Delete(sOldPath, True)
+                        If IO.Directory.Exists(sTempFolder) Then
+                            IO.Directory.Delete(sTempFolder, True)
                         End If
                     Catch
                     End Try
@@ -738,8 +738,8 @@ errcheck:
                     oRet.DocManagerExceptionCode = DocManagerResult.ExceptionCode.FileAccessError
                     oRet.DocManagerException = ex
                     Try
-                        If IO.Directory.Exists(sOldPath) Then
-                            IO.Directory.Delete(sOldPath, True)
+                        If IO.Directory.Exists(sTempFolder) Then
+                            IO.Directory.Delete(sTempFolder, True)
                         End If
                     Catch
                     End Try
@@ -752,25 +752,25 @@ errcheck:
         sCopyOfOriginal = String.Empty
         sConvertedFile = String.Empty
         Try
-            sCopyOfOriginal = IO.Path.Combine(sOldPath, sFileName)
+            sCopyOfOriginal = IO.Path.Combine(sTempFolder, sFileName)
             ' For a .xlsx input, the copy and the converted file share a path, so Excel saves over
             ' the workbook it has open.
             IO.File.Copy(sOriginal, sCopyOfOriginal, True)
 
             Dim iDot As Integer = sFileName.LastIndexOf(".")
             If iDot < 0 Then
-                sConvertedFile = IO.Path.Combine(sOldPath, sFileName & ".xlsx")
+                sConvertedFile = IO.Path.Combine(sTempFolder, sFileName & ".xlsx")
                 sFinalFile = IO.Path.Combine(sPath, sFileName & ".xlsx")
             Else
-                sConvertedFile = IO.Path.Combine(sOldPath, sFileName.Substring(0, iDot) & ".xlsx")
+                sConvertedFile = IO.Path.Combine(sTempFolder, sFileName.Substring(0, iDot) & ".xlsx")
                 sFinalFile = IO.Path.Combine(sPath, sFileName.Substring(0, iDot) & ".xlsx")
             End If
         Catch ex As Exception
             oRet.DocManagerExceptionCode = DocManagerResult.ExceptionCode.FileAccessError
             oRet.DocManagerException = ex
             Try
-                If IO.Directory.Exists(sOldPath) Then
-                    IO.Directory.Delete(sOldPath, True)
+                If IO.Directory.Exists(sTempFolder) Then
+                    IO.Directory.Delete(sTempFolder, True)
                 End If
             Catch
             End Try
@@ -784,8 +784,8 @@ errcheck:
             oRet.DocManagerExceptionCode = DocManagerResult.ExceptionCode.FileAccessError
             oRet.DocManagerException = ex
             Try
-                If IO.Directory.Exists(sOldPath) Then
-                    IO.Directory.Delete(sOldPath, True)
+                If IO.Directory.Exists(sTempFolder) Then
+                    IO.Directory.Delete(sTempFolder, True)
                 End If
             Catch
             End Try
@@ -802,8 +802,8 @@ errcheck:
             oRet.DocManagerExceptionCode = DocManagerResult.ExceptionCode.MicrosoftApplicationError
             oRet.DocManagerException = ex
             Try
-                If IO.Directory.Exists(sOldPath) Then
-                    IO.Directory.Delete(sOldPath, True)
+                If IO.Directory.Exists(sTempFolder) Then
+                    IO.Directory.Delete(sTempFolder, True)
                 End If
             Catch
             End Try
@@ -880,7 +880,7 @@ errcheck:
         ' Write the evlavel design XML
         Try
             Dim exKH As Exception
-            exKH = SetEvlavelXML(sConvertedFile, sOldPath)
+            exKH = SetEvlavelXML(sConvertedFile, sTempFolder)
             If exKH IsNot Nothing Then
                 oRet.DocManagerExceptionCode = DocManagerResult.ExceptionCode.ArchiveHandlerError
                 oRet.DocManagerException = exKH
@@ -892,7 +892,7 @@ errcheck:
         ' Combine the runs in the xlsx
         Try
             Dim exRun As Exception
-            exRun = MergeXlsXRuns(sConvertedFile, sOldPath)
+            exRun = MergeXlsXRuns(sConvertedFile, sTempFolder)
             If exRun IsNot Nothing Then
                 oRet.DocManagerExceptionCode = DocManagerResult.ExceptionCode.ParseError
                 oRet.DocManagerException = exRun
@@ -947,8 +947,8 @@ errcheck:
         Catch
         End Try
         Try
-            If IO.Directory.Exists(sOldPath) Then
-                IO.Directory.Delete(sOldPath, True)
+            If IO.Directory.Exists(sTempFolder) Then
+                IO.Directory.Delete(sTempFolder, True)
             End If
         Catch
         End Try
