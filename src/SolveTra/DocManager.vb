@@ -134,7 +134,7 @@ Public Class DocManager
         Dim sTempFolder As String = String.Empty
         Dim sCopyOfOriginal As String
         Dim sConvertedFile As String
-        Dim bWordProset As Boolean
+        Dim bProofingOptionsSaved As Boolean
         Dim bCheckGrammarAsYouType As Boolean
         Dim bCheckGrammarWithSpelling As Boolean
         Dim bContextualSpeller As Boolean
@@ -394,7 +394,7 @@ Public Class DocManager
             GoTo errcheck
         End Try
 
-        bWordProset = False
+        bProofingOptionsSaved = False
         oRet.CurrentAction = "Unset problematic application settings"
         Try
             oWordObject.ResetIgnoreAll()
@@ -421,7 +421,7 @@ Public Class DocManager
         End Try
         ' Set only after all four values were read, so the restore never writes back values that
         ' were not captured.
-        bWordProset = True
+        bProofingOptionsSaved = True
 
         oRet.CurrentAction = "Save Temporary Docx"
         Try
@@ -458,8 +458,8 @@ Public Class DocManager
         Catch
         End Try
         Try
-            If bWordProset Then
-                bWordProset = False
+            If bProofingOptionsSaved Then
+                bProofingOptionsSaved = False
                 oWordObject.Options.CheckSpellingAsYouType = bCheckSpellingAsYouType
                 oWordObject.Options.ContextualSpeller = bContextualSpeller
                 oWordObject.Options.CheckGrammarWithSpelling = bCheckGrammarWithSpelling
@@ -488,13 +488,13 @@ Public Class DocManager
 
         ' Write the evlavel design XML
         Try
-            Dim exKH As Exception
+            Dim exEvlavel As Exception
             ' SetEvlavelXML and MergeDocXRuns each open and save sConvertedFile as a zip in turn,
             ' after Word has let go of it.
-            exKH = SetEvlavelXML(sConvertedFile, sTempFolder)
-            If exKH IsNot Nothing Then
+            exEvlavel = SetEvlavelXML(sConvertedFile, sTempFolder)
+            If exEvlavel IsNot Nothing Then
                 oRet.DocManagerExceptionCode = DocManagerResult.ExceptionCode.ArchiveHandlerError
-                oRet.DocManagerException = exKH
+                oRet.DocManagerException = exEvlavel
                 GoTo errcheck
             End If
         Catch ex As Exception
@@ -879,11 +879,11 @@ errcheck:
 
         ' Write the evlavel design XML
         Try
-            Dim exKH As Exception
-            exKH = SetEvlavelXML(sConvertedFile, sTempFolder)
-            If exKH IsNot Nothing Then
+            Dim exEvlavel As Exception
+            exEvlavel = SetEvlavelXML(sConvertedFile, sTempFolder)
+            If exEvlavel IsNot Nothing Then
                 oRet.DocManagerExceptionCode = DocManagerResult.ExceptionCode.ArchiveHandlerError
-                oRet.DocManagerException = exKH
+                oRet.DocManagerException = exEvlavel
                 GoTo errcheck
             End If
         Catch ex As Exception
