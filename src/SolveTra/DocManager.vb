@@ -1253,9 +1253,9 @@ errcheck:
         ' sTempFolder is the temporary folder if needed. sTypeOfDoc is the extension of the document and is
         ' important because .xlsx files need a different type of recognition because we can't apply a paragraph
         ' filter. At present the parameter can be docx or xlsx.
-        Dim sWText() As String
+        Dim sStartTokens() As String
 
-        Dim sXMLText() As String
+        Dim sEndTokens() As String
 
         Dim oSubNodes As XmlNodeList
         Dim oSubNodesR As XmlNodeList
@@ -1269,10 +1269,10 @@ errcheck:
         Dim iElementLoop1 As Integer
         Dim iStartNodeIndex As Integer
 
-        Dim sFirstTokenImput As String
+        Dim sFirstTokenInput As String
         Dim sSecondTokenInput As String
 
-        Dim iElements1 As Integer
+        Dim iTokenPair As Integer
         Dim iNodes As Integer
 
         Dim bContinues As Boolean
@@ -1306,38 +1306,38 @@ errcheck:
         If String.IsNullOrEmpty(sStartToken) Then
             ' Start and end tokens are paired by index, so [ goes with ] and { with }. With no
             ' bespoke start token set, only these two pairs are applied.
-            sWText = New String() {"[", "{"}
-            sXMLText = New String() {"]", "}"}
+            sStartTokens = New String() {"[", "{"}
+            sEndTokens = New String() {"]", "}"}
         Else
             'We have 2 sets of tokens to check - the default ones and the bespoke ones
-            sWText = New String() {"[", "{", sStartToken}
-            sXMLText = New String() {"]", "}", sEndToken}
+            sStartTokens = New String() {"[", "{", sStartToken}
+            sEndTokens = New String() {"]", "}", sEndToken}
 
         End If
 
         ' Work through each pair of start and end tokens
-        For iElements1 = 0 To sWText.Count - 1
+        For iTokenPair = 0 To sStartTokens.Count - 1
             ' First, find all the .docx paragraphs which contain our start token
             If sTypeOfDoc = "docx" Then
 
-                For Each oRun As XmlElement In xDocument.SelectNodes(".//w:p", xNamespaceManager)
+                For Each oParagraph As XmlElement In xDocument.SelectNodes(".//w:p", xNamespaceManager)
 
                     bContinues = False
 
                     ' We can't guarantee that a start token of { has an end token of }, so the
                     ' start and end tokens are taken from the same position of the two arrays.
-                    sFirstTokenImput = sWText(iElements1)
-                    sSecondTokenInput = sXMLText(iElements1)
+                    sFirstTokenInput = sStartTokens(iTokenPair)
+                    sSecondTokenInput = sEndTokens(iTokenPair)
 
                     ' Only w:t directly inside a direct child of the paragraph count, so text in
                     ' hyperlinks or tracked insertions does not select the paragraph. The token is
                     ' placed inside a double-quoted XPath literal.
-                    If oRun.SelectNodes("*/w:t[contains(text(), """ & Replace(sFirstTokenImput, """", """""") & """)]", _
+                    If oParagraph.SelectNodes("*/w:t[contains(text(), """ & Replace(sFirstTokenInput, """", """""") & """)]", _
                                         xNamespaceManager).Count > 0 Then
 
                         ' iNodes is the live run count. It is reduced each time a run is removed,
                         ' so the loops never index past the end of the shrinking list.
-                        iNodes = oRun.SelectNodes("w:r", xNamespaceManager).Count
+                        iNodes = oParagraph.SelectNodes("w:r", xNamespaceManager).Count
 
                         ' Find the first run which has a w:t holding the start token
                         iLoop1 = 0
@@ -1345,13 +1345,13 @@ errcheck:
 
                             ' Runs are re-selected by index on every pass because removals shift
                             ' the positions of later runs.
-                            oSubNode = oRun.SelectNodes("w:r", xNamespaceManager).Item(iLoop1)
+                            oSubNode = oParagraph.SelectNodes("w:r", xNamespaceManager).Item(iLoop1)
                             oSubNodes = oSubNode.SelectNodes("w:t", xNamespaceManager)
 
                             bExitFlag = False
                             For iLoopR = 0 To oSubNodes.Count - 1
                                 oText = TryCast(oSubNodes.Item(iLoopR).ChildNodes.Item(0), XmlText)
-                                If oText IsNot Nothing AndAlso oText.InnerText.IndexOf(sFirstTokenImput) > -1 Then
+                                If oText IsNot Nothing AndAlso oText.InnerText.IndexOf(sFirstTokenInput) > -1 Then
                                     bExitFlag = True
                                     Exit For
                                 End If
@@ -1366,15 +1366,15 @@ errcheck:
 
                             'Establish whether there's a second start token in the w:t nodes of this run.
                             'If there is, we set bContinues to true.
-                            oSubNode = oRun.SelectNodes("w:r", xNamespaceManager).Item(iLoop1)
+                            oSubNode = oParagraph.SelectNodes("w:r", xNamespaceManager).Item(iLoop1)
                             oSubNodesR = oSubNode.SelectNodes("w:t", xNamespaceManager)
                             For iLoopR = 0 To oSubNodesR.Count - 1
                                 oText = TryCast(oSubNodesR.Item(iLoopR).ChildNodes.Item(0), XmlText)
-                                iStartNodeIndex = oText.InnerText.IndexOf(sFirstTokenImput)
+                                iStartNodeIndex = oText.InnerText.IndexOf(sFirstTokenInput)
                                 ' Searching again from just past the first hit finds a second
                                 ' start token in the same text, e.g. "[A] [B" has hits at 0 and 4.
                                 ' Any two start tokens, closed or not, set bContinues.
-                                If oText.InnerText.IndexOf(sFirstTokenImput, iStartNodeIndex + 1) > -1 Then
+                                If oText.InnerText.IndexOf(sFirstTokenInput, iStartNodeIndex + 1) > -1 Then
                                     'We have at least 2 start tokens.
                                     bContinues = True
                                 End If
@@ -1386,7 +1386,7 @@ errcheck:
 
                             'Now move back all text from the following runs into this run until
                             'the end token has been read
-                            oSubNode = oRun.SelectNodes("w:r", xNamespaceManager).Item(iLoop1)
+                            oSubNode = oParagraph.SelectNodes("w:r", xNamespaceManager).Item(iLoop1)
                             oSubNodes = oSubNode.ChildNodes
                             For iLoop2 = 0 To oSubNodes.Count - 1
                                 If oSubNodes.Item(iLoop2).Name = "w:t" Then
@@ -1395,14 +1395,14 @@ errcheck:
                                     ' A run whose text already holds the end token is left as it
                                     ' is. Only text with a start token and without an end token
                                     ' starts gathering of the runs that follow.
-                                    If oText IsNot Nothing AndAlso oText.InnerText.IndexOf(sFirstTokenImput) > -1 AndAlso oText.InnerText.IndexOf(sSecondTokenInput) < 0 Then
+                                    If oText IsNot Nothing AndAlso oText.InnerText.IndexOf(sFirstTokenInput) > -1 AndAlso oText.InnerText.IndexOf(sSecondTokenInput) < 0 Then
 
                                         ' No end token in this run. Read the text of this run and the
                                         ' following ones until we have the end token.
                                         sCombined = String.Empty
                                         iElementLoop1 = iLoop1
                                         While iElementLoop1 < iNodes
-                                            oSubNodeR = oRun.SelectNodes("w:r", xNamespaceManager).Item(iElementLoop1)
+                                            oSubNodeR = oParagraph.SelectNodes("w:r", xNamespaceManager).Item(iElementLoop1)
                                             oText = Nothing
 
                                             ' The start run adds the text that holds the start
@@ -1424,7 +1424,7 @@ errcheck:
                                                 ' start token, or up to the last run of the
                                                 ' paragraph, and is folded into the start run.
                                                 If bContinues Then
-                                                    If iElementLoop1 = iNodes - 1 OrElse sCombined.LastIndexOf(sSecondTokenInput) > sCombined.LastIndexOf(sFirstTokenImput) Then
+                                                    If iElementLoop1 = iNodes - 1 OrElse sCombined.LastIndexOf(sSecondTokenInput) > sCombined.LastIndexOf(sFirstTokenInput) Then
                                                         ' Every field read is closed, or we've read up to the last run of the
                                                         ' paragraph. Put everything into the first run and remove the runs after it.
                                                         oText = TryCast(oSubNodes.Item(iLoop2).ChildNodes.Item(0), XmlText)
@@ -1434,7 +1434,7 @@ errcheck:
                                                         ' the indices of the runs still to be removed valid.
                                                         While iElementLoop1 > iLoop1
                                                             'Remove everything past here
-                                                            oSubNodeR = oRun.SelectNodes("w:r", xNamespaceManager).Item(iElementLoop1)
+                                                            oSubNodeR = oParagraph.SelectNodes("w:r", xNamespaceManager).Item(iElementLoop1)
                                                             oSubNodeR.ParentNode.RemoveChild(oSubNodeR)
                                                             iElementLoop1 = iElementLoop1 - 1
                                                             iNodes = iNodes - 1
@@ -1457,7 +1457,7 @@ errcheck:
                                                 ' If the run that closed the field also opens
                                                 ' another one and leaves it open, gathering carries
                                                 ' on as in the two-start case.
-                                                If sCombined.LastIndexOf(sFirstTokenImput) > sCombined.LastIndexOf(sSecondTokenInput) Then
+                                                If sCombined.LastIndexOf(sFirstTokenInput) > sCombined.LastIndexOf(sSecondTokenInput) Then
                                                     ' This run starts another token too
                                                     bContinues = True
                                                     iElementLoop1 = iElementLoop1 + 1
@@ -1470,7 +1470,7 @@ errcheck:
                                                 oText.InnerText = sCombined
                                                 While iElementLoop1 > iLoop1
                                                     'Remove everything past here
-                                                    oSubNodeR = oRun.SelectNodes("w:r", xNamespaceManager).Item(iElementLoop1)
+                                                    oSubNodeR = oParagraph.SelectNodes("w:r", xNamespaceManager).Item(iElementLoop1)
                                                     oSubNodeR.ParentNode.RemoveChild(oSubNodeR)
                                                     iElementLoop1 = iElementLoop1 - 1
                                                     iNodes = iNodes - 1
@@ -1489,7 +1489,7 @@ errcheck:
 
                     End If
 
-                Next oRun
+                Next oParagraph
 
             End If
 
@@ -1500,12 +1500,12 @@ errcheck:
 
                     bContinues = False
 
-                    sFirstTokenImput = sWText(iElements1)
-                    sSecondTokenInput = sXMLText(iElements1)
+                    sFirstTokenInput = sStartTokens(iTokenPair)
+                    sSecondTokenInput = sEndTokens(iTokenPair)
 
                     ' The filter looks two levels down, so only rich-text strings (s:si/s:r/s:t)
                     ' can match. A plain s:si/s:t string has no runs to merge and is skipped.
-                    If oSiNode.SelectNodes("*/s:t[contains(text(), """ & Replace(sFirstTokenImput, """", """""") & """)]", xNamespaceManager).Count > 0 Then
+                    If oSiNode.SelectNodes("*/s:t[contains(text(), """ & Replace(sFirstTokenInput, """", """""") & """)]", xNamespaceManager).Count > 0 Then
 
                         iNodes = oSiNode.SelectNodes("s:r", xNamespaceManager).Count
 
@@ -1515,7 +1515,7 @@ errcheck:
                             oSubNode = oSiNode.SelectNodes("s:r", xNamespaceManager).Item(iLoop1)
                             oText = TryCast(oSubNode.SelectSingleNode("s:t", xNamespaceManager).ChildNodes.Item(0), XmlText)
 
-                            If oText IsNot Nothing AndAlso oText.InnerText.IndexOf(sFirstTokenImput) > -1 Then
+                            If oText IsNot Nothing AndAlso oText.InnerText.IndexOf(sFirstTokenInput) > -1 Then
                                 Exit While
                             End If
                             iLoop1 = iLoop1 + 1
@@ -1527,8 +1527,8 @@ errcheck:
                             'we set bContinues to true.
                             oSubNode = oSiNode.SelectNodes("s:r", xNamespaceManager).Item(iLoop1)
                             oText = TryCast(oSubNode.SelectSingleNode("s:t", xNamespaceManager).ChildNodes.Item(0), XmlText)
-                            iStartNodeIndex = oText.InnerText.IndexOf(sFirstTokenImput)
-                            If oText.InnerText.IndexOf(sFirstTokenImput, iStartNodeIndex + 1) > -1 Then
+                            iStartNodeIndex = oText.InnerText.IndexOf(sFirstTokenInput)
+                            If oText.InnerText.IndexOf(sFirstTokenInput, iStartNodeIndex + 1) > -1 Then
                                 'We have at least 2 start tokens.
                                 bContinues = True
                             End If
@@ -1540,7 +1540,7 @@ errcheck:
                             oSubNode = oSiNode.SelectNodes("s:r", xNamespaceManager).Item(iLoop1)
                             oText = TryCast(oSubNode.SelectSingleNode("s:t", xNamespaceManager).ChildNodes.Item(0), XmlText)
 
-                            If oText IsNot Nothing AndAlso oText.InnerText.IndexOf(sFirstTokenImput) > -1 AndAlso oText.InnerText.IndexOf(sSecondTokenInput) < 0 Then
+                            If oText IsNot Nothing AndAlso oText.InnerText.IndexOf(sFirstTokenInput) > -1 AndAlso oText.InnerText.IndexOf(sSecondTokenInput) < 0 Then
 
                                 'A start token and no end token in this run. Read the text of this run and the following
                                 'ones until we have the end token.
@@ -1556,7 +1556,7 @@ errcheck:
                                     ' or to the end. Otherwise gathering stops at the first end
                                     ' token, unless the closing run leaves a new field open.
                                     If bContinues Then
-                                        If iElementLoop1 = iNodes - 1 OrElse sCombined.LastIndexOf(sSecondTokenInput) > sCombined.LastIndexOf(sFirstTokenImput) Then
+                                        If iElementLoop1 = iNodes - 1 OrElse sCombined.LastIndexOf(sSecondTokenInput) > sCombined.LastIndexOf(sFirstTokenInput) Then
                                             'Every field read is closed, or we've read up to the last run of the
                                             'element. Put everything into the first run and remove the runs after it.
                                             oText = TryCast(oSubNode.SelectSingleNode("s:t", xNamespaceManager).ChildNodes.Item(0), XmlText)
@@ -1574,7 +1574,7 @@ errcheck:
                                     ElseIf sCombined.IndexOf(sSecondTokenInput) < 0 Then
                                         'Still no end token, read on
                                         iElementLoop1 = iElementLoop1 + 1
-                                    ElseIf sCombined.LastIndexOf(sFirstTokenImput) > sCombined.LastIndexOf(sSecondTokenInput) Then
+                                    ElseIf sCombined.LastIndexOf(sFirstTokenInput) > sCombined.LastIndexOf(sSecondTokenInput) Then
                                         'This run starts another token too
                                         bContinues = True
                                         iElementLoop1 = iElementLoop1 + 1
@@ -1605,7 +1605,7 @@ errcheck:
 
             End If
 
-        Next iElements1
+        Next iTokenPair
 
         ' Finally, overwrite the original XML file with the merged XML.
         xDocument.Save(sPath)
