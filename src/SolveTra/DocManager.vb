@@ -2242,7 +2242,7 @@ errcheck:
                     ' w:instrText has ' DOCPROPERTY EvlavelTrackReference '
                     ' w:instrText has ' DOCPROPERTY EvlavelVersionNumber '
                     Dim oElem As XmlElement
-                    Dim oNoListElem As XmlElement
+                    Dim oNextElem As XmlElement
                     Dim bSeparate As Boolean
 
                     ' Finds complex-field instructions naming the property, with spaces around the
@@ -2257,34 +2257,34 @@ errcheck:
                         oElem.InnerText = sTempstring
 
                         ' Look for the w:fldChar fieldtype="separate" on the next node
-                        oNoListElem = oElem.ParentNode
+                        oNextElem = oElem.ParentNode
                         bSeparate = False
-                        If Not oNoListElem Is Nothing Then
+                        If Not oNextElem Is Nothing Then
                             ' Only the run right after the instruction's run is checked. A field
                             ' split any other way has only its instruction rewritten, and its
                             ' displayed text stays.
-                            oNoListElem = oNoListElem.NextSibling
-                            If Not oNoListElem.SelectSingleNode("w:fldChar", xNamespaceManager) Is Nothing Then
+                            oNextElem = oNextElem.NextSibling
+                            If Not oNextElem.SelectSingleNode("w:fldChar", xNamespaceManager) Is Nothing Then
                                 ' GetNamedItem with "w:fldCharType" matches by qualified name, so
                                 ' it depends on the document using the w prefix for that
                                 ' attribute.
-                                If Not oNoListElem.SelectSingleNode("w:fldChar", xNamespaceManager).Attributes.GetNamedItem("w:fldCharType") Is Nothing Then
-                                    If oNoListElem.SelectSingleNode("w:fldChar", xNamespaceManager).Attributes.GetNamedItem("w:fldCharType").Value = "separate" Then
+                                If Not oNextElem.SelectSingleNode("w:fldChar", xNamespaceManager).Attributes.GetNamedItem("w:fldCharType") Is Nothing Then
+                                    If oNextElem.SelectSingleNode("w:fldChar", xNamespaceManager).Attributes.GetNamedItem("w:fldCharType").Value = "separate" Then
                                         bSeparate = True
                                     End If
                                 End If
                             End If
                         End If
 
-                        If bSeparate = False Then oNoListElem = Nothing
+                        If bSeparate = False Then oNextElem = Nothing
 
-                        If Not oNoListElem Is Nothing Then
-                            oNoListElem = oNoListElem.NextSibling
-                            If Not oNoListElem Is Nothing Then
+                        If Not oNextElem Is Nothing Then
+                            oNextElem = oNextElem.NextSibling
+                            If Not oNextElem Is Nothing Then
                                 ' A field that shows nothing has no w:t there, and only its
                                 ' instruction is rewritten.
-                                oNoListElem = oNoListElem.SelectSingleNode("w:t", xNamespaceManager)
-                                If Not oNoListElem Is Nothing Then oNoListElem.InnerText = sEvlavelTrackReference
+                                oNextElem = oNextElem.SelectSingleNode("w:t", xNamespaceManager)
+                                If Not oNextElem Is Nothing Then oNextElem.InnerText = sEvlavelTrackReference
                             End If
                         End If
 
@@ -2299,28 +2299,28 @@ errcheck:
                         oElem.InnerText = sTempstring
 
                         ' Look for the w:fldChar fieldtype="separate" on the next node
-                        oNoListElem = oElem.ParentNode
+                        oNextElem = oElem.ParentNode
                         bSeparate = False
-                        If Not oNoListElem Is Nothing Then
-                            oNoListElem = oNoListElem.NextSibling
-                            If Not oNoListElem.SelectSingleNode("w:fldChar", xNamespaceManager) Is Nothing Then
-                                If Not oNoListElem.SelectSingleNode("w:fldChar", xNamespaceManager).Attributes.GetNamedItem("w:fldCharType") Is Nothing Then
-                                    If oNoListElem.SelectSingleNode("w:fldChar", xNamespaceManager).Attributes.GetNamedItem("w:fldCharType").Value = "separate" Then
+                        If Not oNextElem Is Nothing Then
+                            oNextElem = oNextElem.NextSibling
+                            If Not oNextElem.SelectSingleNode("w:fldChar", xNamespaceManager) Is Nothing Then
+                                If Not oNextElem.SelectSingleNode("w:fldChar", xNamespaceManager).Attributes.GetNamedItem("w:fldCharType") Is Nothing Then
+                                    If oNextElem.SelectSingleNode("w:fldChar", xNamespaceManager).Attributes.GetNamedItem("w:fldCharType").Value = "separate" Then
                                         bSeparate = True
                                     End If
                                 End If
                             End If
                         End If
 
-                        If bSeparate = False Then oNoListElem = Nothing
+                        If bSeparate = False Then oNextElem = Nothing
 
-                        If Not oNoListElem Is Nothing Then
-                            oNoListElem = oNoListElem.NextSibling
-                            If Not oNoListElem Is Nothing Then
+                        If Not oNextElem Is Nothing Then
+                            oNextElem = oNextElem.NextSibling
+                            If Not oNextElem Is Nothing Then
                                 ' A field that shows nothing has no w:t there, and only its
                                 ' instruction is rewritten.
-                                oNoListElem = oNoListElem.SelectSingleNode("w:t", xNamespaceManager)
-                                If Not oNoListElem Is Nothing Then oNoListElem.InnerText = sEvlavelVersionNumber
+                                oNextElem = oNextElem.SelectSingleNode("w:t", xNamespaceManager)
+                                If Not oNextElem Is Nothing Then oNextElem.InnerText = sEvlavelVersionNumber
                             End If
                         End If
 
