@@ -1741,7 +1741,6 @@ errcheck:
         Try
             ' Open and extract the evlavel.xml file
             oZip = New ZipFile(sPath)
-            Dim oEntries As ICollection(Of String) = oZip.EntryFileNames
             oZip.ExtractSelectedEntries("evlavel.xml", "", sTempFolder, ExtractExistingFileAction.OverwriteSilently)
 
             Dim sXMLPath As String
@@ -2496,7 +2495,7 @@ errcheck:
     Private Shared Function CheckOriginalFile(ByVal sOriginal As String, ByVal oRes As DocManagerResult, ByVal sTemp As String) As Boolean
 
         Try
-            Dim attr As IO.FileAttributes = IO.File.GetAttributes(sOriginal)
+            IO.File.GetAttributes(sOriginal)
             Return True
         Catch ex As Exception
             oRes.DocManagerAdditionalOutputCode = DocManagerResult.AdditionalOutputCode.AdditionalErrorInfo

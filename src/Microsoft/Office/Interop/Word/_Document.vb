@@ -1,7 +1,6 @@
 Imports System
 Imports System.Reflection
 Imports System.Runtime.InteropServices
-Imports Microsoft.Office.Interop.Word
 Namespace Microsoft.Office.Interop.Word
 ''' <summary>
 ''' ComImport with this Guid and TypeIdentifier lets the runtime treat this as the same type as
